@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On 
 
-Imports SEPL.DataAccess
+Imports RALNETEC.DataAccess
 
 ''' <summary>
 ''' Shared error codes and their messages, agent class and type ids, a status enum, and thin

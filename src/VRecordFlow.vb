@@ -429,7 +429,7 @@ Public Class VRecordFlow
     ''' </summary>
 
 
-    <NonSerialized()> Private myArrListAttachments As ArrayList
+    Private myArrListAttachments As ArrayList
     ''' <summary>
     ''' Stored attachments are fetched only when FlowId &gt; 0, and the list is then kept. A list
     ''' read before Create sets FlowId stays without stored attachments.

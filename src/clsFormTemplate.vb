@@ -1,6 +1,6 @@
-Imports SEPL.DataAccess.clsDataAccessFunctions
+Imports RALNETEC.DataAccess.clsDataAccessFunctions
 Imports System.Data.SqlClient
-Imports SEPL.DataAccess.clsFunctions
+Imports RALNETEC.DataAccess.clsFunctions
 Imports System.Text
 
 

@@ -30,7 +30,7 @@ Public Class clsProcesses
     ''' <param name="plProcessID"></param>
     ''' <param name="penStatusFlag"></param>
     ''' <remarks></remarks>
-    Public Sub GetTemplatesByProcessID(ByVal plProcessID As Long, ByVal penStatusFlag As SEPL.DataAccess.clsEnums.enStatusFlag, ByVal pllanguageID As Integer)
+    Public Sub GetTemplatesByProcessID(ByVal plProcessID As Long, ByVal penStatusFlag As RALNETEC.DataAccess.clsEnums.enStatusFlag, ByVal pllanguageID As Integer)
         ' A proposal nature and project type of -1 mean no filter on those columns.
         GetTemplatesByProcessID(plProcessID, -1, -1, penStatusFlag, pllanguageID)
     End Sub
@@ -40,7 +40,7 @@ Public Class clsProcesses
     ''' <param name="plProcessID"></param>
     ''' <param name="penStatusFlag"></param>
     ''' <remarks></remarks>
-    Public Sub GetTemplatesByProcessID(ByVal plProcessID As Long, ByVal penStatusFlag As SEPL.DataAccess.clsEnums.enStatusFlag)
+    Public Sub GetTemplatesByProcessID(ByVal plProcessID As Long, ByVal penStatusFlag As RALNETEC.DataAccess.clsEnums.enStatusFlag)
         ' A language of -1 limits the result to rows with languageID -1.
         GetTemplatesByProcessID(plProcessID, -1, -1, penStatusFlag, -1)
     End Sub
@@ -51,7 +51,7 @@ Public Class clsProcesses
     ''' <param name="plProcessID">Process id</param>
     ''' <param name="penStatusFlag">Status of the record</param>
     ''' <remarks></remarks>
-    Public Sub GetTemplatesByProcessID(ByVal plProcessID As Long, ByVal piProposalNature As Integer, ByVal piProjectTypeId As Integer, ByVal penStatusFlag As SEPL.DataAccess.clsEnums.enStatusFlag)
+    Public Sub GetTemplatesByProcessID(ByVal plProcessID As Long, ByVal piProposalNature As Integer, ByVal piProjectTypeId As Integer, ByVal penStatusFlag As RALNETEC.DataAccess.clsEnums.enStatusFlag)
         GetTemplatesByProcessID(plProcessID, piProposalNature, piProjectTypeId, penStatusFlag, -1)
     End Sub
     ''' <summary>
@@ -60,7 +60,7 @@ Public Class clsProcesses
     ''' <param name="plProcessID">Process id</param>
     ''' <param name="penStatusFlag">Status of the record</param>
     ''' <remarks></remarks>
-    Public Sub GetTemplatesByProcessID(ByVal plProcessID As Long, ByVal piProposalNature As Integer, ByVal piProjectTypeId As Integer, ByVal penStatusFlag As SEPL.DataAccess.clsEnums.enStatusFlag, ByVal pllanguageID As Integer)
+    Public Sub GetTemplatesByProcessID(ByVal plProcessID As Long, ByVal piProposalNature As Integer, ByVal piProjectTypeId As Integer, ByVal penStatusFlag As RALNETEC.DataAccess.clsEnums.enStatusFlag, ByVal pllanguageID As Integer)
 
 
         Dim lobjFormTemplate As clsFormTemplate
@@ -92,7 +92,7 @@ Public Class clsProcesses
 
         ' Rows are appended to whatever the list already holds, so calling this twice on one
         ' instance lists each template twice. When no rows are found, the list is left unchanged.
-        For Each lDRow As DataRow In SEPL.DataAccess.clsDataAccessFunctions.GetData(lstrsql.ToString()).Tables(0).Rows
+        For Each lDRow As DataRow In RALNETEC.DataAccess.clsDataAccessFunctions.GetData(lstrsql.ToString()).Tables(0).Rows
             lobjFormTemplate = New clsFormTemplate
             lobjFormTemplate.IniFormTemplate(lDRow)
             Add(lobjFormTemplate)
