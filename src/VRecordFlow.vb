@@ -114,8 +114,16 @@ Public Class VRecordFlow
             .Append(FlowType).Append(" ") _
             .Append(")")
         ' FlowId is not in the insert list. The value AddData returns becomes FlowId, and targets
-        ' and attachments key on it, so they must be created after this.
+        ' and the attachments not yet stored (ID 0) key on it, so they are created after this.
         FlowId = AddData(sSQL.ToString, "Record_Flow", "DataSource", Nothing)
+        CreateFlowTargets()
+        For Each objAttachment As VRecordFlowAttachments In Attachments
+            If objAttachment.ID = 0 Then
+                objAttachment.FlowID = FlowId
+                objAttachment.RecordID = RecId
+                objAttachment.Create()
+            End If
+        Next
     End Sub
 
     Private Function GetNextFlowID() As Integer
