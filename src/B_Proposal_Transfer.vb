@@ -470,7 +470,7 @@ Public Class B_Proposal_Transfer
                         " Where MFT.ResponderActive IN ('1', '2', '3') " & _
                         " And BP.AreaCode=" & piOfficeId
             Else
-                lsSql = "Select MFT.FlowID, Msg.MsgID, MFT.TargetID, MFT.TargetPostID, MFT.ResponderActive,MF.InwardNO, MF.FlowOrder, MF.PREVFLOWID , MF.MSGFLOWSRCID, MF.FLOWSTATUS, MF.FLOWSEQUENCENO" & _
+                lsSql = "Select MFT.FlowID, Msg.MsgID, MFT.TargetID, MFT.TargetPostID, MFT.ResponderActive,MF.InwardNO, MF.FlowOrder, MF.PREVFLOWID , BP.ActionId, MF.MSGFLOWSRCID, MF.FLOWSTATUS, MF.FLOWSEQUENCENO" & _
                         " FROM " & GetDatabaseName("DataSource") & "." & DBUser & "Message Msg " & _
                         " Inner Join " & GetDatabaseName("DataSource") & "." & DBUser & "Message_Flow MF On MF.MsgID=Msg.MsgID " & _
                         " Inner Join " & GetDatabaseName("TCDataSource") & "." & DBUser & "Message_Flow_Target MFT On MFT.FlowID=MF.FlowID " & _
@@ -568,7 +568,7 @@ Public Class B_Proposal_Transfer
                         " Set " & ToColumnName(psColumnType) & "=" & piNewOfficeId & _
                         " Where " & ToColumnName(psWhereColumnType) & "=" & piOfficeId
             UpdateData(lsSql, TCDataSource, Nothing)
-            lbResult = False
+            lbResult = True
         Catch ex As Exception
 
             ErrorLog(Today, "RALNETEC.BPAMS", "B_Proposal_Transfer", "FileUpdate", ex.Message)
