@@ -362,6 +362,8 @@ Public Class B_Proposal_Transfer
             ' File transfer logic with Flow Transfer 
             ' starts here
             If ldtbList.Tables(0).Rows.Count > 0 Then
+                ' The outgoing target, whose action records the second pass moves.
+                liTargetID = ldtbList.Tables(0).Rows(0).Item("TargetID")
                 ' The per-row flow changes run in one transaction on "DataSource". The Catch below
                 ' rolls it back, so a failing row undoes the rows before it.
                 lbResult = BeginTrans("DataSource")
@@ -484,7 +486,6 @@ Public Class B_Proposal_Transfer
             If ldtbList.Tables(0).Rows.Count > 0 Then
                 For liRow = 0 To ldtbList.Tables(0).Rows.Count - 1
                     liActionId = ldtbList.Tables(0).Rows(liRow).Item("ActionId")
-                    liTargetID = ldtbList.Tables(0).Rows(liRow).Item("TargetID")
 
                     ' Rows with ActionId 0 have no action record and are skipped.
                     If liActionId > 0 Then
@@ -500,8 +501,8 @@ Public Class B_Proposal_Transfer
                         ' together. Their AssignTo, MsgSrcID, MsgFlowSrcId and TargetId stay
                         ' consistent only if all four updates run. They are moved only when the
                         ' action's current source is the outgoing target, and action records owned
-                        ' by anyone else are left unchanged.
-                        If liMsgSrcID = liTargetID Then
+                        ' by anyone else are left unchanged. With no outgoing target (0) none move.
+                        If liTargetID > 0 And liMsgSrcID = liTargetID Then
                             lsSql = "Update " & GetDatabaseName("DataSource") & "." & DBUser & "Message_Flow_Target " & _
                                     " Set Targetid = " & piNewTargetID & _
                                     " Where MsgId=" & liActionId

@@ -82,16 +82,21 @@ Public Class ProposalTransferTests
     End Sub
 
     ''' <summary>
-    ''' The files of the outgoing officer 821 (post 190) in office piOffice: an open item, a draft,
-    ''' and an item at another post whose action record 821 owns.
+    ''' The files of the outgoing officer 821 (post 190) in office piOffice: an open item whose
+    ''' action record 821 owns, a draft, and an item at another post whose action record 821 owns;
+    ''' and an open item of another officer 823 (post 194) whose action record 823 owns.
     ''' </summary>
     Private Function SetUpOffice(ByVal piBase As Integer) As Integer()
         AddPerson(piBase \ 10 + 1, "Leaving", 82, 190)
         AddPerson(piBase \ 10 + 2, "Joining", 83, 191)
         Dim liOut As Integer = piBase \ 10 + 1
         Dim laFlows As Integer() = {OpenItem(piBase + 1, 1, liOut, 190), OpenItem(piBase + 2, 3, liOut, 190), OpenItem(piBase + 4, 1, liOut, 192)}
+        Dim liOther As Integer = piBase \ 10 + 3
         OpenItem(piBase + 3, 1, liOut, 193)
-        Run("INSERT INTO Message$ActionItem VALUES (" & (piBase + 3) & ", " & liOut & ")")
+        OpenItem(piBase + 5, 1, liOut, 193)
+        OpenItem(piBase + 6, 1, liOther, 194)
+        OpenItem(piBase + 7, 1, liOther, 195)
+        Run("INSERT INTO Message$ActionItem VALUES (" & (piBase + 3) & ", " & liOut & "), (" & (piBase + 5) & ", " & liOut & "), (" & (piBase + 7) & ", " & liOther & ")")
         Propose(83, 190, piBase \ 100)
         Return laFlows
     End Function
@@ -112,27 +117,33 @@ Public Class ProposalTransferTests
         Assert.Equal(VMsgFlowTarget.ResponderStatus.IDEAL, lyDraft.ResponderActive)
         Assert.Equal(liOut, New VMsgFlowTarget(paFlows(2)).TargetId)
 
-        Dim liAction As Integer = piBase + 3
-        Assert.Equal({liIn, liIn, liIn, liIn}, {Value("SELECT MsgSrcID FROM Message WHERE MsgID = " & liAction), Value("SELECT MsgFlowSrcId FROM Message_Flow WHERE MsgId = " & liAction),
-                                                Value("SELECT TargetId FROM Message_Flow_Target WHERE MsgId = " & liAction), Value("SELECT AssignTo FROM Message$ActionItem WHERE ActionID = " & liAction)})
+        Dim Owners = Function(liAction As Integer) New Object() {Value("SELECT MsgSrcID FROM Message WHERE MsgID = " & liAction), Value("SELECT MsgFlowSrcId FROM Message_Flow WHERE MsgId = " & liAction),
+                                                                 Value("SELECT TargetId FROM Message_Flow_Target WHERE MsgId = " & liAction), Value("SELECT AssignTo FROM Message$ActionItem WHERE ActionID = " & liAction)}
+        Assert.Equal({liIn, liIn, liIn, liIn}, Owners(piBase + 3))
+        Assert.Equal({liIn, liIn, liIn, liIn}, Owners(piBase + 5))
+        Assert.Equal({liIn + 1, 803, liIn + 1, liIn + 1}, Owners(piBase + 7))
         Assert.Equal(1, Value("SELECT IsTransfer FROM B_Proposal_Transfer WHERE PostId = 190 AND OfficeId = " & piBase \ 100))
     End Sub
 
     <Fact>
     Public Sub T2_FileTransfer_ForAnOfficeInTemplateProposals()
         Dim laFlows As Integer() = SetUpOffice(8200)
-        Run("INSERT INTO ELLANO_TemplateProposals (DocId, AreaCode, ActionId) VALUES (8201, 82, 0), (8202, 82, 0), (8204, 82, 8203)")
+        Run("INSERT INTO ELLANO_TemplateProposals (DocId, AreaCode, ActionId) VALUES (8201, 82, 8205), (8202, 82, 0), (8204, 82, 8203), (8206, 82, 8207)")
 
         Assert.True(New B_Proposal_Transfer().FileTransfer(82, 190, 822, 191, 83, 1))
 
         AssertMoved(8200, laFlows)
+        ' A post with no open files names no outgoing officer, so even a sourceless action stays.
+        Run("UPDATE Message SET MsgSrcID = NULL WHERE MsgID = 8207")
+        Assert.True(New B_Proposal_Transfer().FileTransfer(82, 199, 822, 191, 83, 1))
+        Assert.Equal(823, Value("SELECT AssignTo FROM Message$ActionItem WHERE ActionID = 8207"))
     End Sub
 
     <Fact>
     Public Sub T2_FileTransfer_ForAnOfficeInProjectDetails()
         Run("DELETE FROM ELLANO_TemplateProposals")
         Dim laFlows As Integer() = SetUpOffice(8300)
-        Run("INSERT INTO B_ProjectDetails (DocId, CreatedOfficeId, ActionId) VALUES (8301, 83, 0), (8302, 83, 0), (8304, 83, 8303)")
+        Run("INSERT INTO B_ProjectDetails (DocId, CreatedOfficeId, ActionId) VALUES (8301, 83, 8305), (8302, 83, 0), (8304, 83, 8303), (8306, 83, 8307)")
 
         Assert.True(New B_Proposal_Transfer().FileTransfer(83, 190, 832, 191, 83, 1))
 
