@@ -237,13 +237,13 @@ Module ModVariables
                 Case ERROR_REFERENCE_WITH_EXISTING_STREAM
                     GetErrorMessage = "Cannot delete record as there is a reference with Stream"
                 Case ERROR_NO_SUCH_AUTHORITY_EXIST_FOR_VERIFICATION
-                    GetErrorMessage = "Cannot delete record as there is a reference with ConsoleGroup"
+                    GetErrorMessage = "No such authority exist for verification"
                 Case ERROR_NO_SUCH_RECRUITMENTMEDIUM_PRESENT
-                    GetErrorMessage = "Cannot delete record as there is a refernce with Constituency Member"
+                    GetErrorMessage = "No such Recruitment Medium Present"
                 Case ERROR_NO_SUCH_SCALE_PRESENT
-                    GetErrorMessage = "Cannot delete record as there is a refernce with Existing Location"
+                    GetErrorMessage = "No such Scale Present"
                 Case ERROR_REFERENCE_WITH_ANNUALRETURNS
-                    GetErrorMessage = "Cannot delete record as there is a reference with ExamDetails"
+                    GetErrorMessage = "Cannot delete record as there is a reference with AnnualReturns"
 
                 Case COULD_NOT_ADD_APPLICATION
                     GetErrorMessage = "Cannot add Application. Invalid Applilcation Data."

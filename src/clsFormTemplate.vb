@@ -15,7 +15,7 @@ Public Class clsFormTemplate
         NewEntry = 1
         LoadedFormDatabase = 2
         Edited = 3
-        Deleted = 3
+        Deleted = 4
     End Enum
 
 
@@ -40,8 +40,9 @@ Public Class clsFormTemplate
 
     Private mlOrgId As Long
 
-    Private mlProjectTypeId As Long
-    Private mlProposalNature As Long
+    ' -1, as stored for a template that applies to any project type or proposal nature.
+    Private mlProjectTypeId As Long = -1
+    Private mlProposalNature As Long = -1
 
 
     Public Property ID() As Long
@@ -172,17 +173,16 @@ Public Class clsFormTemplate
         Dim llID As Object
 
         Try
-            ' Only ProcessId, TemplateName, TemplatePath, TemplateFileType and OrgID are written;
-            ' ProposalNature and ProjectTypeId set on the object are saved neither here nor by
-            ' Update. @@IDENTITY returns the last identity made on the connection in any scope, so
+            ' @@IDENTITY returns the last identity made on the connection in any scope, so
             ' an insert trigger on another identity table would change the value that comes back.
             sqlStr.Append("INSERT INTO FormTemplates " & _
-    "(ProcessId,TemplateName,TemplatePath, TemplateFileType, OrgID)VALUES(").Append(ProcessID).Append(",").Append(GetQuote(TemplateName, False)).Append(",").Append(GetQuote(TemplatePath, False)).Append(", ").Append(TemplateFileType).Append(",").Append(OrgID).Append(")").Append(";SELECT @@IDENTITY AS 'Identity'")
+    "(ProcessId,TemplateName,TemplatePath, TemplateFileType, OrgID, ProposalNature, ProjectTypeId)VALUES(").Append(ProcessID).Append(",").Append(GetQuote(TemplateName, False)).Append(",").Append(GetQuote(TemplatePath, False)).Append(", ").Append(TemplateFileType).Append(",").Append(OrgID).Append(",").Append(ProposalNature).Append(",").Append(ProjectTypeId).Append(")").Append(";SELECT @@IDENTITY AS 'Identity'")
 
-            ' A failure is logged and swallowed, leaving ID unchanged. Status is also left as it
-            ' was, so a NewEntry item would be inserted again by a later clsProcesses.Update.
+            ' A failure is logged and swallowed, leaving ID and Status unchanged. Once stored, the
+            ' item is updated, not inserted again, by a later clsProcesses.Update.
             llID = GetValue(sqlStr.ToString())
             ID = CLng(llID)
+            Status = DataStatus.LoadedFormDatabase
         Catch Ex As Exception
             ErrorLog(Today, "CSWorkFlow", "FormTemplate", "Create Form Template", Ex.Message)
         Finally
@@ -221,7 +221,7 @@ Public Class clsFormTemplate
     Public Sub Update()
         Dim sqlStr As New StringBuilder
         Try
-            sqlStr.Append("UPDATE FormTemplates SET ProcessId =").Append(ProcessID).Append(", TemplateName = ").Append(GetQuote(TemplateName, False)).Append(",TemplatePath =").Append(GetQuote(TemplatePath, False)).Append(",TemplateFileType = ").Append(TemplateFileType).Append(", OrgID = ").Append(OrgID).Append(" WHERE ID = ").Append(ID)
+            sqlStr.Append("UPDATE FormTemplates SET ProcessId =").Append(ProcessID).Append(", TemplateName = ").Append(GetQuote(TemplateName, False)).Append(",TemplatePath =").Append(GetQuote(TemplatePath, False)).Append(",TemplateFileType = ").Append(TemplateFileType).Append(", OrgID = ").Append(OrgID).Append(", ProposalNature = ").Append(ProposalNature).Append(", ProjectTypeId = ").Append(ProjectTypeId).Append(" WHERE ID = ").Append(ID)
 
             ' When ID is 0, the WHERE clause matches no row.
             UpdateData(sqlStr.ToString())

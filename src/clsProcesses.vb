@@ -135,6 +135,8 @@ Public Class clsProcesses
                     lobjFormTemplate.Update()
                 Case clsFormTemplate.DataStatus.NewEntry
                     lobjFormTemplate.Create()
+                Case clsFormTemplate.DataStatus.Deleted
+                    lobjFormTemplate.Delete()
             End Select
         Next
 

@@ -129,20 +129,22 @@ Public Class AttachmentTemplateTests
     <Fact>
     Public Sub F1_FormTemplate_CreateLoadUpdateDeleteAndList()
         Dim lyTemplate As clsFormTemplate = Template(601, "Owner's form", clsFormTemplate.FileTypes.WORD)
+        lyTemplate.ProposalNature = 4
         lyTemplate.Create()
         Assert.True(lyTemplate.ID > 0)
 
         Dim lyLoaded As New clsFormTemplate(lyTemplate.ID)
         Assert.Equal({"Owner's form", "~/forms/Owner's form.aspx"}, {lyLoaded.TemplateName, lyLoaded.TemplatePath})
         Assert.Equal(clsFormTemplate.FileTypes.WORD, lyLoaded.TemplateFileType)
-        Assert.Equal({601L, 1L, -1L, -1L}, {lyLoaded.ProcessID, lyLoaded.OrgID, lyLoaded.ProposalNature, lyLoaded.ProjectTypeId})
+        Assert.Equal({601L, 1L, 4L, -1L}, {lyLoaded.ProcessID, lyLoaded.OrgID, lyLoaded.ProposalNature, lyLoaded.ProjectTypeId})
         Assert.Equal(clsFormTemplate.DataStatus.LoadedFormDatabase, lyLoaded.Status)
 
         lyLoaded.TemplateName = "Renamed"
         lyLoaded.OrgID = 4
+        lyLoaded.ProjectTypeId = 7
         lyLoaded.Update()
         Dim lyAgain As New clsFormTemplate(lyTemplate.ID)
-        Assert.Equal({"Renamed", "4"}, {lyAgain.TemplateName, CStr(lyAgain.OrgID)})
+        Assert.Equal({"Renamed", "4", "7"}, {lyAgain.TemplateName, CStr(lyAgain.OrgID), CStr(lyAgain.ProjectTypeId)})
         Assert.Contains(clsFormTemplate.GetAllTemplates().Cast(Of clsFormTemplate), Function(t) t.ID = lyTemplate.ID AndAlso t.TemplateName = "Renamed")
 
         lyAgain.Delete()
@@ -201,6 +203,7 @@ Public Class AttachmentTemplateTests
         lyLoaded.Update()
         Assert.Equal(1L, Value("SELECT COUNT(*) FROM FormTemplates WHERE TemplatePath = '~/changed.aspx' AND ID = " & lyLoaded(0).ID))
         Assert.True(lyAdded.ID > 0)
+        lyLoaded.Update()
         Dim lyReloaded As New clsProcesses
         lyReloaded.GetTemplatesByProcessID(604, enStatusFlag.Active)
         Assert.Equal({"first", "second", "third"}, Names(lyReloaded).OrderBy(Function(s) s))
