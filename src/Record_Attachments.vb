@@ -454,8 +454,11 @@ Public Class Record_Attachments
                    ' The direction is appended once after the whole column list, so it applies
                    ' only to the last column. For example, "AttachOrder, AttachedOn" with
                    ' DESCENDING yields "order by AttachOrder, AttachedOn DESC", and AttachOrder
-                   ' sorts in SQL's default ascending order.
-                   If SortBy = SortOrd.ASCENDING Then
+                   ' sorts in SQL's default ascending order. A last column that carries its own
+                   ' direction keeps it, and SortBy is not appended.
+                   If Trim(psSortOnColumn.Substring(psSortOnColumn.LastIndexOf(","c) + 1)).Contains(" ") Then
+                       lstrSql.Append(" order by " & psSortOnColumn)
+                   ElseIf SortBy = SortOrd.ASCENDING Then
                        lstrSql.Append(" order by " & psSortOnColumn & " ASC ")
                    Else
                        lstrSql.Append(" order by  " & psSortOnColumn & " DESC ")
@@ -681,7 +684,9 @@ Public Class Record_Attachments
                End If
                If ((Len(Trim(psSortOnColumn))) > 0) Then
                    psSortOnColumn = ToSortColumns(psSortOnColumn)
-                   If SortBy = SortOrd.ASCENDING Then
+                   If Trim(psSortOnColumn.Substring(psSortOnColumn.LastIndexOf(","c) + 1)).Contains(" ") Then
+                       lstrSql.Append(" order by " & psSortOnColumn)
+                   ElseIf SortBy = SortOrd.ASCENDING Then
                        lstrSql.Append(" order by " & psSortOnColumn & " ASC ")
                    Else
                        lstrSql.Append(" order by  " & psSortOnColumn & " DESC ")

@@ -736,9 +736,8 @@ Public Class VRecordFlow
                         "FD.ContactNo1,FD.ContactNo2,FD.EmailID,FD.SysRegNo " & _
                         " FROM Record_Flow RF    INNER JOIN Record_Flow_Target RFT On RFT.FlowId=RF.FlowId   " & _
                         " INNER JOIN RS_FirmDetail FD ON FD.ID=RFT.RecId "
-            ' This test uses <>"" without Trim, so a value of only spaces reaches GetInList. It
-            ' then fails on the blank item.
-            If psStatus <> "" Then
+            ' A blank or all-space status adds no filter.
+            If Trim(psStatus) <> "" Then
                 sSQL = sSQL & "  AND FD.Status IN (" & GetInList(psStatus) & ") "
             End If
             sSQL = sSQL & "   Where RFT.TargetId=" & piTargetId
@@ -769,10 +768,9 @@ Public Class VRecordFlow
                          .Append("RecId = ").Append(piRecId)
         objDSet = clsDataAccessFunctions.GetData(sSQL.ToString(), "", Nothing, "DataSource", Nothing)
         objDTable = objDSet.Tables(0)
-        ' MAX over no rows still returns one row holding DBNull. So for a record with no flows,
-        ' the assignment throws instead of leaving 0. The caller must ensure the record has at
-        ' least one flow.
-        If objDTable.Rows.Count > 0 Then
+        ' MAX over no rows still returns one row holding DBNull, so a record with no flows
+        ' leaves 0.
+        If objDTable.Rows.Count > 0 AndAlso Not IsDBNull(objDTable.Rows(0)("FlowSequenceNo")) Then
             iCount = objDTable.Rows(0)("FlowSequenceNo")
         End If
         Return iCount
@@ -861,11 +859,11 @@ Public Class VRecordFlow
                         " Inner Join RS_Applications AP ON AP.Id=RFT.RecId " & _
                         " Inner Join RS_FirmDetail RFD ON  RFD.ID=AP.RefId " & _
                         " Where RFT.TargetId= " & piTargetId & " AND RFT.TargetPostId=" & piTargetPostId
-            ' An empty status string adds no filter. Any other value is passed through GetInList.
-            If psFirmStatus <> "" Then
+            ' A blank or all-space status adds no filter. Any other value is passed through GetInList.
+            If Trim(psFirmStatus) <> "" Then
                 sSQL = sSQL & "  AND  RFD.Status IN (" & GetInList(psFirmStatus) & ") "
             End If
-            If psAppStatus <> "" Then
+            If Trim(psAppStatus) <> "" Then
                 sSQL = sSQL & "  AND AP.Status IN (" & GetInList(psAppStatus) & ") "
             End If
             If Trim(psResponderActive) <> "" Then

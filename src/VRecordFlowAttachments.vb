@@ -144,6 +144,7 @@ Public Class VRecordFlowAttachments
             End If
 
         Catch ex As Exception
+            ayRecFlowAttachments = Nothing
         Finally
             sbSQL = Nothing
             dtRecFlowAttachments = Nothing

@@ -66,6 +66,7 @@ Public Class AttachmentTemplateTests
 
         Assert.Equal({laIds(1), laIds(2), laIds(0)}, AttachIds(lyList.GetRecordAttachment(5101, psSortOnColumn:="AttachOrder")))
         Assert.Equal({laIds(0), laIds(2), laIds(1)}, AttachIds(lyList.GetRecordAttachment(5101, psSortOnColumn:="AttachOrder , AttachID", SortBy:=Record_Attachments.SortOrd.DESCENDING)).Reverse())
+        Assert.Equal({laIds(0), laIds(2), laIds(1)}, AttachIds(lyList.GetRecordAttachment(5101, psSortOnColumn:="AttachOrder DESC")))
         Assert.Equal({laIds(0), laIds(1)}, AttachIds(lyList.GetRecordAttachment(5101, 1, psSortOnColumn:="AttachID")))
         Assert.Equal({laIds(1), laIds(2)}, AttachIds(lyList.GetRecordAttachment(5101, -1, " 2, 3", psSortOnColumn:="AttachID")))
         Assert.Equal({laIds(0), laIds(2)}, AttachIds(lyList.GetRecordAttachment(5101, msFlowId:="11,13", psSortOnColumn:="AttachID")))
@@ -76,6 +77,7 @@ Public Class AttachmentTemplateTests
         Assert.Equal({laIds(2)}, AttachIds(lyList.GetRecordAttachment(piMessageId:=91)))
         Assert.Equal({laIds(0), laIds(2)}, AttachIds(lyList.GetAllRecordAttachment(5101, "1, 2", "1,3", psSortOnColumn:="AttachID")))
         Assert.Equal({laIds(3), laIds(0)}, AttachIds(lyList.GetAllRecordAttachment(-1, "1", piAttachedBy:=7, psSortOnColumn:="AttachID", SortBy:=Record_Attachments.SortOrd.DESCENDING)))
+        Assert.Equal({laIds(3), laIds(0)}, AttachIds(lyList.GetAllRecordAttachment(-1, "1", piAttachedBy:=7, psSortOnColumn:="AttachID DESC")))
         Assert.Equal({laIds(1)}, AttachIds(lyList.GetAllRecordAttachment(5101, piVersion:=1, msIsFinal:="0,1", piProposalId:=61)))
 
         Assert.Equal(3, lyList.GetAttachmentCounts(61))

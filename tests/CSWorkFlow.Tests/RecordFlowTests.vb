@@ -105,6 +105,7 @@ Public Class RecordFlowTests
 
         Dim lyFlow As New VRecordFlow
         Assert.Equal(5, lyFlow.GetMaxFlowRequence(3011))
+        Assert.Equal(0, lyFlow.GetMaxFlowRequence(3012))
         Assert.Equal(2, lyFlow.GetMaxRecFlowGroup(3011).Rows(0)(0))
         Assert.True(IsDBNull(lyFlow.GetMaxRecFlowGroup(3011, 5).Rows(0)(0)))
 
@@ -260,6 +261,8 @@ Public Class RecordFlowTests
         Assert.Contains(VRecordFlowAttachments.GetAttachments().Cast(Of VRecordFlowAttachments), Function(a) a.ID = lySecond.ID AndAlso a.Attachment = "b.pdf")
         Assert.Null(VRecordFlowAttachments.GetAttachments("3601,,3602"))
         Assert.Null(VRecordFlowAttachments.GetAttachments("3601) OR (1=1"))
+        Run("INSERT INTO Record_Flow_Attachments (RecordID, FlowID, Attachment, FormID, FormType) VALUES (3061, 3603, 'c.pdf', 0, 0), (3061, 3603, NULL, 0, 0)")
+        Assert.Null(VRecordFlowAttachments.GetAttachments("3603"))
 
         lyLoaded.Delete()
         Assert.Equal("b.pdf", VRecordFlowAttachments.GetAttachments("3601,3602").Cast(Of VRecordFlowAttachments).Single().Attachment)
