@@ -614,6 +614,7 @@ Public Class VMsgFlow
 
         Catch ex As Exception
             ErrorLog(Today, "MsgFlow", "VMsgFlow", "GetMessageFlowDetails", ex.Message)
+            Throw
         Finally
             ldtblData = Nothing
         End Try
@@ -913,10 +914,10 @@ Public Class VMsgFlow
             lsSQL = "Update Person Set PostId=" & piPostId & " , DesignId=" & piDesignationId & " Where PersonId=" & piNewEmpId
             UpdateData(lsSQL.ToString, "DataSource", Nothing)
         Catch ex As Exception
-            ' Failures are logged and not rethrown, so callers do not learn that a transfer
-            ' failed.
+            ' Failures are rolled back, logged and rethrown to the caller.
             RollBackTrans(True, "DataSource")
             ErrorLog(Today, "RALNETEC.BPAMS", "VMsgFlow", "EmployeeTransfer", ex.Message)
+            Throw
         End Try
 
     End Function
@@ -993,7 +994,7 @@ Public Class VMsgFlow
             ElseIf strDateDiff = "DB2" Then
             Else
                 holidaySQL = "Select Count(HolidayId) as Total From Record$Holiday Where " & _
-                            "HolidayDate >= '" & dInwardDate & "'And HolidayDate <= '" & dOutWardDate & "'"
+                            "HolidayDate >= " & GetQuote(dInwardDate) & " And HolidayDate <= " & GetQuote(dOutWardDate)
                 ' The OrgID filter is added only on this branch. The Oracle query counts holidays
                 ' of every organisation.
                 If piOrgID > 0 Then
@@ -1038,11 +1039,13 @@ Public Class VMsgFlow
             strEndArray = strWorkingEnd.Split(":"c)
 
             ' WorkStart and WorkEnd are read as "hh:mm" with AM or PM stripped from the minute
-            ' part. The hour is used as written, and only the first Org_Config row is read.
+            ' part. A PM closing hour is moved to the 24-hour clock of the inward and outward
+            ' hours, and only the first Org_Config row is read.
             startOrgHr = strStartArray(0)
             startWM = Replace(strStartArray(1), "AM", "")
 
             endOrgHr = strEndArray(0)
+            If InStr(strEndArray(1), "PM") > 0 And endOrgHr < 12 Then endOrgHr += 12
             enWM = Replace(strEndArray(1), "PM", "")
 
             ' An inward hour after the end hour moves the start to the next day's opening time.

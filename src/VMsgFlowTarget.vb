@@ -115,8 +115,7 @@ Public Class VMsgFlowTarget
         Dim sSQL As New StringBuilder
         Try
             ' Marks every row for this message and target as IDEAL (2), whatever the flow. Errors
-            ' are logged and rolled back but not rethrown, so the caller gets no signal of
-            ' failure.
+            ' are rolled back, logged and rethrown.
             sSQL.Append(" Update Message_Flow_Target set ResponderActive = " & 2) _
                 .Append(" where MsgId = " & plMsgId & " and TargetId = " & plTragetID)
             lbFlag = BeginTransaction()
@@ -125,6 +124,7 @@ Public Class VMsgFlowTarget
         Catch ex As Exception
             RollBackTransaction(lbFlag)
             ErrorLog(Today, "CsWorkFlow", "VMsgFlowTarget", "UpdateResponderActive", ex.Message)
+            Throw
         End Try
 
     End Function
@@ -514,6 +514,7 @@ Public Class vMsgFlowGroupDuration
         Catch ex As Exception
             RollBackTrans(True)
             ErrorLog(Today, "RALNETEC.BPAMS", "Message_FlowGroupDuration", "SaveFlowGroupDuration", ex.Message)
+            Throw
         End Try
 
     End Function

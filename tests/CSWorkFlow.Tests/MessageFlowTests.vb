@@ -78,6 +78,9 @@ Public Class MessageFlowTests
         Assert.Equal(56, lyTarget.TargetPostId)
         Assert.Equal(VMsgFlowTarget.ResponderStatus.ACTIVE, lyTarget.ResponderActive)
         Assert.Equal(112, New VMsgFlowTarget(liFlowId).TargetId)
+        ' A step whose row holds NULLs cannot be loaded, and the caller is told.
+        Run("INSERT INTO Message_Flow (MsgId, InwardNo) VALUES (1012, 'IN-1012')")
+        Assert.Throws(Of InvalidCastException)(Sub() lyDetails.GetMessageFlowDetails(1012))
     End Sub
 
     <Fact>
@@ -247,6 +250,13 @@ Public Class MessageFlowTests
         Dim laShifted As Double() = WorkingDays(#1/6/2025 7:00:00 AM#, #1/6/2025 9:00:00 PM#)
         Assert.Equal(24.0, laShifted(1))
         Assert.Equal(24 / 2.6, laShifted(0), 6)
+        ' Working hours kept in 12-hour form: 3 PM is before a 6:00 PM closing.
+        Run("UPDATE Org_Config SET WorkStart = '10:00 AM', WorkEnd = '6:00 PM'")
+        Try
+            Assert.Equal({5.0, 5.0}, WorkingDays(#1/6/2025 10:00:00 AM#, #1/6/2025 3:00:00 PM#))
+        Finally
+            Run("UPDATE Org_Config SET WorkStart = '10:00', WorkEnd = '18:00'")
+        End Try
     End Sub
 
     <Fact>
@@ -342,6 +352,10 @@ Public Class MessageFlowTests
         Assert.Equal(1L, Value("SELECT COUNT(*) FROM Message_Flow WHERE MsgId = 1142"))
         Dim lyPerson As DataRow = Rows("SELECT PostId, DesignId FROM Person WHERE PersonID = 243")(0)
         Assert.Equal({80, 25}, {CInt(lyPerson("PostId")), CInt(lyPerson("DesignId"))})
+        ' A file whose message has no State stops the transfer, and the caller is told.
+        Run("INSERT INTO Message (MsgID) VALUES (1143)")
+        Route(1143, 241, 242, 81)
+        Assert.Throws(Of InvalidCastException)(Function() New VMsgFlow().EmployeeTransfer(25, 81, 243))
     End Sub
 
 End Class
