@@ -971,27 +971,23 @@ Public Class VMsgFlow
         Dim rval As Double
         Dim workingHr As String
         Dim holidaySQL As String
-        Dim strInwardTime, strOutwardTime As String
         Dim strInwardSplit(), strOutwardSplit() As String
-        Dim strInwardHr, strOutwardHr As Int32
-        Dim totalHoliday, totalHoildayHrs As Int32
-        Dim startWH, startWM As Int32
-        Dim endWH, enWM As Int32
-        Dim WorkingDays() As String
-        Dim HolidayDays() As String
-        Dim CurrentDate As DateTime
+        Dim inwardHr, outwardHr As Int32
+        Dim totalHoliday, totalHolidayHrs As Int32
+        Dim startWM As Int32
+        Dim endWM As Int32
         Dim strStart, strEnd As String
-        Dim timeStart, timeEnd, inTimeStart, OutTimeEnd As TimeSpan
+        Dim timeStart, timeEnd As TimeSpan
         Dim totalHrs As Double
 
         Try
-            Dim strDateDiff As String
-            strDateDiff = UCase(GetDataSourceType())
-            If strDateDiff = "ORACLE" Then
+            Dim strDataSourceType As String
+            strDataSourceType = UCase(GetDataSourceType())
+            If strDataSourceType = "ORACLE" Then
                 holidaySQL = "Select Count(HolidayId) as Total From Record$Holiday Where " & _
                             "HolidayDate >= to_date('" & dInwardDate & "', 'mm/dd/yyyy HH:MI:SS PM') " & _
                             "And HolidayDate <= to_date('" & dOutWardDate & "', 'mm/dd/yyyy HH:MI:SS PM');"
-            ElseIf strDateDiff = "DB2" Then
+            ElseIf strDataSourceType = "DB2" Then
             Else
                 holidaySQL = "Select Count(HolidayId) as Total From Record$Holiday Where " & _
                             "HolidayDate >= " & GetQuote(dInwardDate) & " And HolidayDate <= " & GetQuote(dOutWardDate)
@@ -1006,9 +1002,7 @@ Public Class VMsgFlow
             totalHoliday = CType(GetValue(holidaySQL, "DataSource", Nothing), Int32)
             ' Each holiday in the inclusive date range removes a full 24 hours, whatever part of
             ' that day the flow covered.
-            totalHoildayHrs = totalHoliday * 24
-
-            CurrentDate = Now
+            totalHolidayHrs = totalHoliday * 24
 
             timeStart = dInwardDate.TimeOfDay
             strStart = timeStart.ToString
@@ -1017,23 +1011,23 @@ Public Class VMsgFlow
 
             ' TimeOfDay formats as "hh:mm:ss" in 24-hour form, so element 0 is the hour from 0 to
             ' 23.
-            WorkingDays = strStart.Split(":"c)
-            HolidayDays = strEnd.Split(":"c)
+            strInwardSplit = strStart.Split(":"c)
+            strOutwardSplit = strEnd.Split(":"c)
 
-            strInwardHr = WorkingDays(0)
-            strOutwardHr = HolidayDays(0)
+            inwardHr = strInwardSplit(0)
+            outwardHr = strOutwardSplit(0)
 
             'Finding Starting Day and end day from Org_Config.
             Dim strWorkingStart, strWorkingEnd As String
             Dim strStartArray(), strEndArray() As String
             Dim startOrgHr, endOrgHr As Int32
-            Dim dtWorkingDays As DataRow
+            Dim drOrgConfig As DataRow
 
             Dim strWDays As String = "Select WorkStart, WorkEnd From Org_Config "
-            dtWorkingDays = GetData(strWDays, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0)
+            drOrgConfig = GetData(strWDays, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0)
 
-            strWorkingStart = dtWorkingDays("WorkStart")
-            strWorkingEnd = dtWorkingDays("WorkEnd")
+            strWorkingStart = drOrgConfig("WorkStart")
+            strWorkingEnd = drOrgConfig("WorkEnd")
 
             strStartArray = strWorkingStart.Split(":"c)
             strEndArray = strWorkingEnd.Split(":"c)
@@ -1046,48 +1040,43 @@ Public Class VMsgFlow
 
             endOrgHr = strEndArray(0)
             If InStr(strEndArray(1), "PM") > 0 And endOrgHr < 12 Then endOrgHr += 12
-            enWM = Replace(strEndArray(1), "PM", "")
+            endWM = Replace(strEndArray(1), "PM", "")
 
             ' An inward hour after the end hour moves the start to the next day's opening time.
             ' One before the start hour moves it to that day's opening time. Only the hour is
             ' compared, so minutes inside the boundary hour are not adjusted.
-            If strInwardHr > endOrgHr Then
-                ' rval is still 0 at this point, so the shifted time has no seconds.
-                timeStart = New TimeSpan(0, startOrgHr, startWM, rval)
-                inTimeStart = timeStart
+            If inwardHr > endOrgHr Then
+                timeStart = New TimeSpan(0, startOrgHr, startWM, 0)
                 dInwardDate = dInwardDate.AddDays(1).Date
-                dInwardDate = dInwardDate.Add(inTimeStart)
-            ElseIf strInwardHr < startOrgHr Then
-                timeStart = New TimeSpan(0, startOrgHr, startWM, rval)
-                inTimeStart = timeStart
+                dInwardDate = dInwardDate.Add(timeStart)
+            ElseIf inwardHr < startOrgHr Then
+                timeStart = New TimeSpan(0, startOrgHr, startWM, 0)
                 dInwardDate = dInwardDate.Date
-                dInwardDate = dInwardDate.Add(inTimeStart)
+                dInwardDate = dInwardDate.Add(timeStart)
             End If
 
             ' The outward time is shifted the same way, to the opening time of the next day or the
             ' same day, never to the closing time.
-            If strOutwardHr > endOrgHr Then
-                timeEnd = New TimeSpan(0, startOrgHr, startWM, rval)
-                OutTimeEnd = timeEnd
+            If outwardHr > endOrgHr Then
+                timeEnd = New TimeSpan(0, startOrgHr, startWM, 0)
                 dOutWardDate = dOutWardDate.AddDays(1).Date
-                dOutWardDate = dOutWardDate.Add(OutTimeEnd)
-            ElseIf strOutwardHr < startOrgHr Then
-                timeEnd = New TimeSpan(0, startOrgHr, startWM, rval)
-                OutTimeEnd = timeEnd
+                dOutWardDate = dOutWardDate.Add(timeEnd)
+            ElseIf outwardHr < startOrgHr Then
+                timeEnd = New TimeSpan(0, startOrgHr, startWM, 0)
                 dOutWardDate = dOutWardDate.Date
-                dOutWardDate = dOutWardDate.Add(OutTimeEnd)
+                dOutWardDate = dOutWardDate.Add(timeEnd)
             End If
 
 
             'Diff Hr Count
             totalHrs = DateDiff(DateInterval.Hour, dInwardDate, dOutWardDate)
 
-            If totalHoildayHrs > 0 Then
+            If totalHolidayHrs > 0 Then
                 ' The result is always one of four cases: 24 hours or more is divided by 2.6, 9 to
                 ' under 24 is capped at 9, zero or less becomes 2, and anything in between is
                 ' kept. For example, 52 elapsed hours with no holiday gives 52 / 2.6 = 20, and 30
                 ' hours with one holiday gives 30 - 24 = 6, which is kept.
-                rval = totalHrs - totalHoildayHrs
+                rval = totalHrs - totalHolidayHrs
             Else
                 rval = totalHrs
             End If
