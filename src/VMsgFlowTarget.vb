@@ -423,7 +423,6 @@ Public Class vMsgFlowGroupDuration
     Public Function SaveFlowGroupDuration(ByVal piMsgId As Integer, ByVal piGroupNo As Int16, _
        Optional ByVal pbSourceInclude As Boolean = False)
 
-        Dim lstFlowTargets As New ArrayList
         Dim lbFlag As Boolean
         Dim lsSQL As String
 
@@ -449,7 +448,7 @@ Public Class vMsgFlowGroupDuration
         Dim Counter As Integer
         ' Nothing for a TimeSpan is zero, so a group with no matching rows saves 0 days, 0 hours
         ' and 0 minutes.
-        Dim Govt_Holidays As TimeSpan = Nothing
+        Dim ltsTotalFlowTime As TimeSpan = Nothing
         'FOR ALL THE MESSAGES 
         For Counter = 0 To dstFlowTargets.Tables(0).Rows.Count - 1
             Dim dtInward As DateTime
@@ -467,7 +466,7 @@ Public Class vMsgFlowGroupDuration
             End If
 
             ''GET THE DIFFERENCE
-            Dim lsDiff As TimeSpan
+            Dim ltsDiff As TimeSpan
             Dim objOutwarddate As Date = dstFlowTargets.Tables(0).Rows(Counter).Item("OutwardDate")
             ' A 1900 OutwardDate means the target has not released the message, so the interval
             ' runs to the current time and the saved duration depends on when this is called.
@@ -478,24 +477,19 @@ Public Class vMsgFlowGroupDuration
                 dtOutward = Now
             End If
 
-            lsDiff = dtOutward.Subtract(dtInward)
+            ltsDiff = dtOutward.Subtract(dtInward)
 
             ' Intervals are summed, not merged, so recipients working in parallel each add their
             ' full time. For example, 1 day 2 hours plus 23 hours 30 minutes gives 2 days 1 hour
             ' 30 minutes.
-            Govt_Holidays = Govt_Holidays.Add(lsDiff)
+            ltsTotalFlowTime = ltsTotalFlowTime.Add(ltsDiff)
         Next
-
-        Dim lsfinaltime As String
-
-        Dim msg As String = Govt_Holidays.Days & " Days," & Govt_Holidays.Hours & " Hours," & Govt_Holidays.Minutes & " Minutes"
-        lsfinaltime = msg
 
         ' Days is the whole-day count, Hours is 0 to 23 and Minutes is 0 to 59. Seconds are
         ' dropped. All three turn negative if an OutwardDate precedes its InwardDate.
-        Duration_Days = Govt_Holidays.Days
-        Duration_Hrs = Govt_Holidays.Hours
-        Duration_Minute = Govt_Holidays.Minutes
+        Duration_Days = ltsTotalFlowTime.Days
+        Duration_Hrs = ltsTotalFlowTime.Hours
+        Duration_Minute = ltsTotalFlowTime.Minutes
 
         Try
             lbFlag = BeginTrans()
