@@ -32,10 +32,8 @@ Public Class VMsgFlow
         & " WHERE FlowId=" & piFlowId
 
         lyDTable = GetData(lsSql, "", Nothing, "DataSource", Nothing).Tables(0)
-        Dim lyMsgFlow As VMsgFlow
         With lyDTable
             If .Rows.Count <> 0 Then
-                lyMsgFlow = New VMsgFlow
                 ' The row is copied into this instance. When no flow matches, the object keeps the
                 ' values set by the default constructor.
                 IniMsgFlow(Me, lyDTable.Rows(0))
@@ -535,9 +533,7 @@ Public Class VMsgFlow
                     .TargetDesignationID = ldtblData.Rows(i)("TargetDesignationID")
                     .MsgFlowSrcPostId = ldtblData.Rows(i)("MsgFlowSrcPostId")
                     .FlowGroup = ldtblData.Rows(i)("FlowGroup")
-                    ' LanguageType is converted through the enum before assignment.
-                    Dim lyLangType As enLanguageType = ldtblData.Rows(i)("LanguageType")
-                    .LanguageType = lyLangType
+                    .LanguageType = ldtblData.Rows(i)("LanguageType")
                     .NextPostId = ldtblData.Rows(i)("NextPostId")
                     .SourceName = ldtblData.Rows(i)("SourceName")
                     .DesignationName = ldtblData.Rows(i)("DesignationName")
@@ -555,7 +551,6 @@ Public Class VMsgFlow
 
     Public Function GetFlowOfMessageTarget(ByVal piMsgId As Integer) As DataTable
 
-        Dim larrMsgFlow As New ArrayList
         Dim lsSql As New System.Text.StringBuilder()
 
         ' Returns one row per flow and target pair. Flows without targets do not appear, and '$'
@@ -690,7 +685,6 @@ Public Class VMsgFlow
                                             Optional ByVal piActionType As Int16 = -1 _
                                             ) As DataTable
 
-        Dim larrMsgFlow As New ArrayList
         Dim lsSql As String = _
         " SELECT" & vbTab & "MF.FlowId, MF.MsgId, InwardNo, OutwardNo, InwardDate, OutwardDate,Remarks,  " _
         & " FlowOrder, OriginatorState, ResponderState, PrevFlowId, MF.FlowGroup, MF.LanguageType, MF.NextPostId, " _
@@ -770,8 +764,6 @@ Public Class VMsgFlow
                                            Optional ByVal pbAllGroup As Boolean = True, _
                                            Optional ByVal piActionType As Int16 = -1 _
                                            ) As String
-
-        Dim larrMsgFlow As New ArrayList
 
         Dim lsSql As String = _
         " SELECT InwardDate, OutwardDate, MF.FlowGroup " _

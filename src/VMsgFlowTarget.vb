@@ -55,7 +55,6 @@ Public Class VMsgFlowTarget
         dt = GetData(sSQL).Tables(0)
         With dt
             If .Rows.Count <> 0 Then
-                Dim Flow As New VMsgFlowTarget()
                 IniFlow(Me, dt.Rows(0))
             End If
         End With

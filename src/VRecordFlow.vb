@@ -328,7 +328,6 @@ Public Class VRecordFlow
         With objDataTable
             ' With no matching row, the object keeps its default values, such as FlowId 0.
             If .Rows.Count <> 0 Then
-                Dim objRecordFlow As New VRecordFlow
                 IniRecFlow(Me, objDataTable.Rows(0))
 
 
@@ -583,7 +582,6 @@ Public Class VRecordFlow
     Public Function GetRecFlowGroup(ByVal piRecId As Integer, Optional ByVal piGroupNo As Short = 1, Optional ByVal pbSourceInclude As Boolean = True, Optional ByVal piActionType As Short = -1, Optional ByVal piFlowType As Integer = -1) As DataTable
         Dim objFlowData As DataTable
         Dim objDataSet As DataSet
-        Dim arRecFlow As New ArrayList
         Dim sSQL As String
 
         ' The comma joins act as inner joins, so a target without a Person row is left out. '$' in
@@ -631,11 +629,8 @@ Public Class VRecordFlow
 
 
     Public Function GetTotalRecFlowTime(ByVal piRecId As Integer, Optional ByVal piGroupNo As Short = 1, Optional ByVal pbSourceInclude As Boolean = True, Optional ByVal pbAllGroup As Boolean = True, Optional ByVal piActionType As Short = -1, Optional ByVal piFlowType As Integer = -1) As String
-        Dim objFlowData As DataTable
         Dim objDataSet As DataSet
-        Dim arRecFlow As New ArrayList
         Dim sSQL As String
-        Dim iCount As Integer
         Dim sRTNTime As String
         Dim dtTotalTime As TimeSpan
         Dim dtTime As TimeSpan

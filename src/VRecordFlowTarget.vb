@@ -45,9 +45,7 @@ Public Class VRecordFlowTarget
         dt = GetData(sSql, "", Nothing, "DataSource", Nothing).Tables(0)
         With dt
             If .Rows.Count <> 0 Then
-                With New VRecordFlowTarget
-                    IniFlow(Me, dt.Rows(0))
-                End With
+                IniFlow(Me, dt.Rows(0))
             End If
         End With
 
@@ -64,9 +62,7 @@ Public Class VRecordFlowTarget
         dt = GetData(sSql, "", Nothing, "DataSource", Nothing).Tables(0)
         With dt
             If .Rows.Count <> 0 Then
-                With New VRecordFlowTarget
-                    IniFlow(Me, dt.Rows(0))
-                End With
+                IniFlow(Me, dt.Rows(0))
             End If
         End With
 

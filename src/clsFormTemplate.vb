@@ -199,7 +199,6 @@ Public Class clsFormTemplate
     ''' </remarks>
     Public Sub Delete()
         Dim lsSql As New StringBuilder
-        Dim llID As Object
         ' A template that was never saved has ID 0 and is skipped.
         If ID > 0 Then
             lsSql.Append("DELETE FROM FormTemplates WHERE ID=").Append(ID)
@@ -209,7 +208,6 @@ Public Class clsFormTemplate
                 ErrorLog(Today, "CSWorkFlow", "FormTemplate", "Delete FormTemplate", Ex.Message)
             Finally
                 lsSql = Nothing
-                llID = Nothing
             End Try
         End If
     End Sub
