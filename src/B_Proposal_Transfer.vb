@@ -126,7 +126,7 @@ Public Class B_Proposal_Transfer
                     GetQuote(mdtStartdate, False) & "," & _
                     GetQuote(mdtEnddate, False) & "," & _
                     miAreaType & ")"
-            miId = AddData(lsSql.ToString, "B_Proposal_Transfer", TCDataSource, Nothing)
+            miId = AddData(lsSql, "B_Proposal_Transfer", TCDataSource, Nothing)
         Catch ex As Exception
             ErrorLog(Today, "RALNETEC.BPAMS.FormTemplates", "B_Proposal_Transfer", "Save", ex.Message)
         End Try
@@ -144,7 +144,7 @@ Public Class B_Proposal_Transfer
                     "IsTransfer=" & 1 & "," & _
                     "Enddate=" & GetQuote(Now, False) & _
                     " Where DesignationId=" & piDesignId & " And OfficeId=" & piOfficeId & " And PostId=" & piPostId
-            UpdateData(lsSql.ToString, TCDataSource, Nothing)
+            UpdateData(lsSql, TCDataSource, Nothing)
 
         Catch ex As Exception
             ErrorLog(Today, "RALNETEC.BPAMS.FormTemplates", "B_Proposal_Transfer", "Update", ex.Message)
@@ -495,7 +495,7 @@ Public Class B_Proposal_Transfer
                                     "Message " & _
                                     " Where MsgId=" & liActionId
 
-                        liMsgSrcID = GetData(lsSql.ToString, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0).Item("MsgSrcID")
+                        liMsgSrcID = GetData(lsSql, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0).Item("MsgSrcID")
 
                         ' The action's message, flow, flow target and action item are moved
                         ' together. Their AssignTo, MsgSrcID, MsgFlowSrcId and TargetId stay
@@ -585,7 +585,7 @@ Public Class B_Proposal_Transfer
             ' The status goes through ToSqlLiteral. For example, "12" is passed as the number 12,
             ' and "Open" is passed as 'Open'.
             lsSQL = " EXEC DBO.ProposalTransfer " & piOfficeId & "," & piDesgID & "," & piNewPostID & "," & piNewTargetID & "," & ToSqlLiteral(psProposalStatus) & "," & piDeptID
-            UpdateData(lsSQL.ToString, "DataSource", Nothing)
+            UpdateData(lsSQL, "DataSource", Nothing)
             lbResult = True
             ' If UpdateData throws, the error is logged and execution falls off the end, which
             ' returns the Boolean default False.

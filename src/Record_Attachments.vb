@@ -552,7 +552,7 @@ Public Class Record_Attachments
 			' Removes every attachment for the reference, whatever its record type, proposal
 			' or version.
 			lsqlstring = " Delete From Record_Attachments Where ReferenceId = " & miReferenceId
-			DeleteData(lsqlstring.ToString)
+			DeleteData(lsqlstring)
 		Catch Ex As Exception
 			clsFunctions.ErrorLog(Today, "RALNETEC.BPAMS", "Record_Attachments", "DeleteByReferenceId", Ex.Message)
 		Finally
@@ -577,7 +577,7 @@ Public Class Record_Attachments
 			If Trim(msAttachedBy) <> "" Then
 				lsqlstring = lsqlstring & " And AttachedBy In(" & ToIdList(msAttachedBy) & ")"
 			End If
-			DeleteData(lsqlstring.ToString)
+			DeleteData(lsqlstring)
 		Catch Ex As Exception
 			clsFunctions.ErrorLog(Today, "RALNETEC.BPAMS", "Record_Attachments", "DeleteByRecordAttachID", Ex.Message)
 		Finally
@@ -592,7 +592,7 @@ Public Class Record_Attachments
 			' All three values must match; this deletes only the attachments of one record
 			' type on one reference within one proposal.
 			lSql = " DELETE FROM Record_Attachments WHERE ProposalId = " & miProposalId & " And ReferenceId = " & miReferenceId & " And RecordType = " & miRecordType
-			DeleteData(lSql.ToString)
+			DeleteData(lSql)
 		Catch Ex As Exception
 			clsFunctions.ErrorLog(Today, "RALNETEC.BPAMS", "Record_Attachments", "DeleteByPoposalRefId", Ex.Message)
 		Finally

@@ -716,7 +716,7 @@ Public Class VMsgFlow
         lsSql = lsSql & " ORDER BY MF.FlowId, MF.FlowGroup "
 
         Dim ldtblData As DataTable
-        ldtblData = GetData(lsSql.ToString(), "", Nothing, "DataSource", Nothing).Tables(0)
+        ldtblData = GetData(lsSql, "", Nothing, "DataSource", Nothing).Tables(0)
         Return ldtblData
 
     End Function
@@ -730,7 +730,7 @@ Public Class VMsgFlow
             lsSQL = "Select Top 1 MFT.TargetPostId From Message_Flow MF Inner Join Message_Flow_Target MFT On MF.FlowId=MFT.FlowId " & _
                     " Where  MF.MsgId=" & piMsgId & " And MF.TargetDesignationID=" & piDesignId & "  And MF.FlowGroup=" & piFlowGroup & _
                     " Order By MF.FlowId DESC "
-            Dim ldsData As DataSet = GetData(lsSQL.ToString(), "", Nothing, "DataSource", Nothing)
+            Dim ldsData As DataSet = GetData(lsSQL, "", Nothing, "DataSource", Nothing)
             ' The newest flow, by highest FlowId, wins. The result is 0 when no flow matches or
             ' the query fails.
             If ldsData.Tables(0).Rows.Count > 0 Then
@@ -789,7 +789,7 @@ Public Class VMsgFlow
         lsSql = lsSql & " ORDER BY MF.FlowId, MF.FlowGroup "
 
         Dim dsTotalFlowTime As DataSet
-        dsTotalFlowTime = GetData(lsSql.ToString(), "", Nothing, "DataSource", Nothing)
+        dsTotalFlowTime = GetData(lsSql, "", Nothing, "DataSource", Nothing)
 
 
         Dim lsTotalFlowTime As String
@@ -904,7 +904,7 @@ Public Class VMsgFlow
             End If
             'update person table for new employee
             lsSQL = "Update Person Set PostId=" & piPostId & " , DesignId=" & piDesignationId & " Where PersonId=" & piNewEmpId
-            UpdateData(lsSQL.ToString, "DataSource", Nothing)
+            UpdateData(lsSQL, "DataSource", Nothing)
         Catch ex As Exception
             ' Failures are rolled back, logged and rethrown to the caller.
             RollBackTrans(True, "DataSource")

@@ -442,7 +442,7 @@ Public Class vMsgFlowGroupDuration
         lsFlowGroupSql = lsFlowGroupSql & " ORDER BY MF.FlowId, MF.FlowGroup "
 
 
-        Dim dstFlowTargets As DataSet = GetData(lsFlowGroupSql.ToString, , , , )
+        Dim dstFlowTargets As DataSet = GetData(lsFlowGroupSql, , , , )
 
         Dim Counter As Integer
         ' Nothing for a TimeSpan is zero, so a group with no matching rows saves 0 days, 0 hours
@@ -502,7 +502,7 @@ Public Class vMsgFlowGroupDuration
                 Duration_Hrs & "," & Duration_Minute & "," & GetQuote(msRemarks) & ")"
 
             ' GroupId receives whatever AddData returns for the insert.
-            GroupId = AddData(lsSQL.ToString, "Message_FlowGroupDuration")
+            GroupId = AddData(lsSQL, "Message_FlowGroupDuration")
             CommitTrans(True)
         Catch ex As Exception
             RollBackTrans(True)
@@ -528,7 +528,7 @@ Public Class vMsgFlowGroupDuration
             sSQL &= "FROM Message_FlowGroupDuration where MessageId=" & piMsgID & " And IterationNo = " & piGroupId
             sSQL = sSQL & " order by GroupId ASC"
 
-            dsVFlowDuration = GetData(sSQL.ToString)
+            dsVFlowDuration = GetData(sSQL)
 
             If dsVFlowDuration.Tables(0).Rows.Count > 0 Then
                 Ini_Duration(dsVFlowDuration.Tables(0).Rows(0))

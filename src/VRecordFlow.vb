@@ -472,9 +472,9 @@ Public Class VRecordFlow
             StrSQL = StrSQL & " And FlowType=" & piFlowType
         End If
 
-        objDataSet = clsDataAccessFunctions.GetData(StrSQL.ToString, "", Nothing, "DataSource", Nothing)
+        objDataSet = clsDataAccessFunctions.GetData(StrSQL, "", Nothing, "DataSource", Nothing)
         If objDataSet.Tables(0).Rows.Count > 0 Then
-            iFlowID = clsDataAccessFunctions.GetData(StrSQL.ToString, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0)("FLOWID")
+            iFlowID = clsDataAccessFunctions.GetData(StrSQL, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0)("FLOWID")
         Else
             iFlowID = 0
         End If
@@ -498,11 +498,11 @@ Public Class VRecordFlow
             If psActionType <> "-1" Then
                 sSQL = sSQL & " And Type IN (" & GetInList(psActionType) & ")"
             End If
-            If piFlowType <> CType("-1", Double) Then
+            If piFlowType <> -1 Then
                 sSQL = sSQL & " And FlowType=" & piFlowType
             End If
 
-            objDataSet = clsDataAccessFunctions.GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+            objDataSet = clsDataAccessFunctions.GetData(sSQL, "", Nothing, "DataSource", Nothing)
             Return objDataSet
         Catch ex As Exception
             ErrorLog(Today(), "CSWorkFlow", "VRecordFlow", "GetEventByRecId", ex.Message)
@@ -542,7 +542,7 @@ Public Class VRecordFlow
                 sSQL = sSQL & " And RF.FlowType=" & piFlowType
             End If
 
-            objDataSet = clsDataAccessFunctions.GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+            objDataSet = clsDataAccessFunctions.GetData(sSQL, "", Nothing, "DataSource", Nothing)
             Return objDataSet
         Catch ex As Exception
             ErrorLog(Today(), "CSWorkFlow", "VRecordFlow", "GetAllEvents", ex.Message)
@@ -621,7 +621,7 @@ Public Class VRecordFlow
 
         sSQL = sSQL & " ORDER BY MF.FlowId, MF.FlowGroup "
 
-        objDataSet = GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+        objDataSet = GetData(sSQL, "", Nothing, "DataSource", Nothing)
         objFlowData = objDataSet.Tables(0)
 
         Return objFlowData
@@ -656,7 +656,7 @@ Public Class VRecordFlow
         End If
         sSQL = sSQL & " ORDER BY MF.FlowId, MF.FlowGroup "
 
-        objDataSet = GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+        objDataSet = GetData(sSQL, "", Nothing, "DataSource", Nothing)
 
         ' Each row adds OutwardDate minus InwardDate. An OutwardDate in year 1900 marks a step
         ' still open, so it runs up to Now. The query joins targets, so a flow with three targets
@@ -710,7 +710,7 @@ Public Class VRecordFlow
             If Trim(psPersonStatus) <> "" Then
                 sSQL = sSQL & " And P.Status IN (" & GetInList(psPersonStatus) & ")"
             End If
-            objDataSet = clsDataAccessFunctions.GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+            objDataSet = clsDataAccessFunctions.GetData(sSQL, "", Nothing, "DataSource", Nothing)
             Return objDataSet
         Catch ex As Exception
             ErrorLog(Today(), "CSWorkFlow", "VRecordFlow", "GetRegistrationList", ex.Message)
@@ -745,7 +745,7 @@ Public Class VRecordFlow
             If Trim(psResponderActive) <> "" Then
                 sSQL = sSQL & " And RFT.ResponderActive IN (" & GetInList(psResponderActive) & ")"
             End If
-            objDataSet = clsDataAccessFunctions.GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+            objDataSet = clsDataAccessFunctions.GetData(sSQL, "", Nothing, "DataSource", Nothing)
             Return objDataSet
         Catch ex As Exception
             ErrorLog(Today(), "CSWorkFlow", "VRecordFlow", "GetRegistrationList", ex.Message)
@@ -804,7 +804,7 @@ Public Class VRecordFlow
             If Trim(psPayStatus) <> "" Then
                 sSQL = sSQL & " And AP.PayStatus IN (" & GetInList(psPayStatus) & ")"
             End If
-            objDataSet = clsDataAccessFunctions.GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+            objDataSet = clsDataAccessFunctions.GetData(sSQL, "", Nothing, "DataSource", Nothing)
             Return objDataSet
         Catch ex As Exception
             ErrorLog(Today(), "CSWorkFlow", "VRecordFlow", "GetRegApplicantList", ex.Message)
@@ -816,7 +816,7 @@ Public Class VRecordFlow
         Dim sSQL As String
         ' Returns every column of the matching firms. Both filters always apply.
         sSQL = "SELECT * FROM RS_FirmDetail WHERE OrgID=" & orgID & " AND Status=" & status
-        objDataSet = clsDataAccessFunctions.GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+        objDataSet = clsDataAccessFunctions.GetData(sSQL, "", Nothing, "DataSource", Nothing)
         Return objDataSet
     End Function
 
@@ -878,7 +878,7 @@ Public Class VRecordFlow
             If Trim(psPayStatus) <> "" Then
                 sSQL = sSQL & " And AP.PayStatus IN (" & GetInList(psPayStatus) & ")"
             End If
-            objDataSet = clsDataAccessFunctions.GetData(sSQL.ToString, "", Nothing, "DataSource", Nothing)
+            objDataSet = clsDataAccessFunctions.GetData(sSQL, "", Nothing, "DataSource", Nothing)
             Return objDataSet
         Catch ex As Exception
             ErrorLog(Today(), "CSWorkFlow", "VRecordFlow", "GetConsultantFirmList", ex.Message)

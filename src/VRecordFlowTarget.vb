@@ -354,10 +354,10 @@ Public Class VRecordFlowTarget
             sSql = sSql & " And ActionType=" & piActionType
         End If
 
-        Dim ds As DataSet = GetData(sSql.ToString, "", Nothing, "DataSource", Nothing)
+        Dim ds As DataSet = GetData(sSql, "", Nothing, "DataSource", Nothing)
 
         If ds.Tables(0).Rows.Count > 0 Then
-            Return GetData(sSql.ToString, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0)("Id")
+            Return GetData(sSql, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0)("Id")
         Else
             Return Nothing
         End If
@@ -371,7 +371,7 @@ Public Class VRecordFlowTarget
             ' The WHERE condition on BPM.Type keeps only targets whose location row matches.
             ' Targets with no DM or BPM match are dropped despite the outer joins.
             sSql = "SELECT Distinct RFT.Id, FlowId, RecId, SentDate, ReceivedDate, Remarks, TargetId, DM.Name, PC.MachineName, ScrutinyStatus, RFT.MachineDetailsID, DM.LocationId  ,Isnull(BPM.Description,'') as LocationName FROM Record_Flow_Target RFT Left Outer Join B_Draftman Dm On DM.Id=RFT.TargetId Left Outer join Person_Security PC On PC.ID=RFT.MachineDetailsID Left Outer Join BP_Misc  BPM On BPM.Id =DM.LocationId Where BPM.Type=4 And RFT.FlowId=" & piFlowID
-            dsTempData = GetData(sSql.ToString, "", Nothing, "DataSource", Nothing)
+            dsTempData = GetData(sSql, "", Nothing, "DataSource", Nothing)
 
             Return dsTempData
         Catch ex As Exception
@@ -393,7 +393,7 @@ Public Class VRecordFlowTarget
             Dim sSql As String
             sSql = "SELECT isnull(TargetPostId,0) as TargetPostId FROM Message_Flow_Target WHERE MsgID = " & piMsgID & " And TargetPostId>0 Order By FlowId DESC "
 
-            Dim ds As DataSet = GetData(sSql.ToString, "", Nothing, "DataSource", Nothing)
+            Dim ds As DataSet = GetData(sSql, "", Nothing, "DataSource", Nothing)
 
             If ds.Tables(0).Rows.Count > 0 Then
                 Return CInt(ds.Tables(0).Rows(0)("TargetPostId"))

@@ -92,7 +92,7 @@ Public Class clsProcesses
 
         ' Rows are appended to whatever the list already holds, so calling this twice on one
         ' instance lists each template twice. When no rows are found, the list is left unchanged.
-        For Each lDRow As DataRow In RALNETEC.DataAccess.clsDataAccessFunctions.GetData(lstrsql.ToString()).Tables(0).Rows
+        For Each lDRow As DataRow In RALNETEC.DataAccess.clsDataAccessFunctions.GetData(lstrsql).Tables(0).Rows
             lobjFormTemplate = New clsFormTemplate
             lobjFormTemplate.IniFormTemplate(lDRow)
             Add(lobjFormTemplate)
