@@ -13,10 +13,10 @@ Public Class Record_Attachments
 
 #Region " Class Member Declarations "
 	''' <summary>
-	''' msAttachmentSize is held as an Integer even though the AttachmentSize property exposes
+	''' miAttachmentSize is held as an Integer even though the AttachmentSize property exposes
 	''' it as a String.
 	''' </summary>
-	Private miAttachID, miFlowId, miReferenceId, msAttachmentSize As Integer
+	Private miAttachID, miFlowId, miReferenceId, miAttachmentSize As Integer
 	Private msAttachment, msExtension, msAttachedBy As String
 	Private mdtAttachedOn As Date
 	Private msAttachedFileName As String
@@ -149,10 +149,10 @@ Public Class Record_Attachments
 	''' </summary>
 	Public Property AttachmentSize() As String
 		Get
-			Return CStr(msAttachmentSize)
+			Return CStr(miAttachmentSize)
 		End Get
 		Set(ByVal Value As String)
-			msAttachmentSize = CInt(Value)
+			miAttachmentSize = CInt(Value)
 		End Set
 	End Property
 
@@ -319,7 +319,7 @@ Public Class Record_Attachments
 			.Append(" ( ReferenceId,FlowId,Attachment, AttachmentSize,Extension,AttachedOn,AttachedFileName,Remarks,VirtualPath,RecordType,RecordSubType,AttachOrder,AttachedBy, ProposalId, Version, Longitude, Latitude, IsFinal,MessageId, AttachedByName ) ") _
 			.Append(" Values (") _
 			.Append(miReferenceId & "," & miFlowId & "," & clsFunctions.GetQuote(msAttachment) & ",") _
-			.Append(clsFunctions.GetQuote(msAttachmentSize) & "," & clsFunctions.GetQuote(msExtension) & "," & clsFunctions.GetQuote(mdtAttachedOn) & ",") _
+			.Append(clsFunctions.GetQuote(miAttachmentSize) & "," & clsFunctions.GetQuote(msExtension) & "," & clsFunctions.GetQuote(mdtAttachedOn) & ",") _
 			.Append(clsFunctions.GetQuote(msAttachedFileName) & "," & clsFunctions.GetQuote(msRemarks) & "," & clsFunctions.GetQuote(msVirtualPath) & ",") _
 			 .Append(miRecordType & "," & miRecordSubType & "," & miAttachOrder & ",") _
 			 .Append(clsFunctions.GetQuote(msAttachedBy) & "," & miProposalId & "," & miVersion & ",") _

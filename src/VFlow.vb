@@ -33,10 +33,7 @@ Public MustInherit Class VFlow
     Private msRemarks As String
     Private mbtActionType As Byte
     Private miMsgFlowSrcClsId As Integer
-    ''' <summary>
-    ''' Declared Long to match MsgFlowSrcId, even though the prefix suggests Integer.
-    ''' </summary>
-    Private miMsgFlowSrcId As Long
+    Private mlMsgFlowSrcId As Long
     Public Enum Flow_Status
         ''' <summary>
         ''' NewFlow is 0, so a new instance reports NewFlow until FlowStatus is set or loaded.
@@ -101,10 +98,10 @@ Public MustInherit Class VFlow
     End Property
     Property MsgFlowSrcId() As Long
         Get
-            MsgFlowSrcId = miMsgFlowSrcId
+            MsgFlowSrcId = mlMsgFlowSrcId
         End Get
         Set(ByVal Value As Long)
-            miMsgFlowSrcId = Value
+            mlMsgFlowSrcId = Value
         End Set
     End Property
     Property MsgFlowSrcClsId() As Integer

@@ -143,10 +143,10 @@ Public Class VRecordFlowTarget
     ''' </summary>
     Protected Sub DeleteWithNoTransaction()
 
-        Dim strBuilder As String
+        Dim sSql As String
 
-        strBuilder = "DELETE FROM Record_Flow_Target WHERE FlowId=" & FlowId & vbNewLine
-        DeleteData(strBuilder, "DataSource", Nothing)
+        sSql = "DELETE FROM Record_Flow_Target WHERE FlowId=" & FlowId & vbNewLine
+        DeleteData(sSql, "DataSource", Nothing)
     End Sub
 
 #Region "Public Properties"
