@@ -403,7 +403,7 @@ Public Class B_Proposal_Transfer
                             .FlowOrder = ldtbList.Tables(0).Rows(liRow).Item("FlowOrder")
                             .InwardNo = ldtbList.Tables(0).Rows(liRow).Item("InwardNO")
                             .InwardDate = Now
-                            .MsgFlowSrcClsId = 5 ' Subclass of Mst_FLow
+                            .MsgFlowSrcClsId = CnstClsIDPerson
                             .MsgFlowSrcId = piNewTargetID 'Mst_Post fow Flow source 
                             .MsgFlowSrcPostId = piNewPostID
                             .PrevFlowId = ldtbList.Tables(0).Rows(liRow).Item("PREVFLOWID")
@@ -422,7 +422,7 @@ Public Class B_Proposal_Transfer
                         With lvFlowTGT
                             .MsgId = ldtbList.Tables(0).Rows(liRow).Item("MsgID")
                             .FlowId = liFlowId
-                            .TargetClsId = 5
+                            .TargetClsId = CnstClsIDPerson
                             .TargetSubClsId = 2
                             .TargetPostId = piNewPostID
                             .TargetId = piNewTargetID

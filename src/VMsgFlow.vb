@@ -876,7 +876,7 @@ Public Class VMsgFlow
                             .FlowOrder = dsEmployeeData.Tables(0).Rows(liCount)("FlowOrder")
                             .InwardNo = dsEmployeeData.Tables(0).Rows(liCount)("InwardNO")
                             .InwardDate = Now()
-                            .MsgFlowSrcClsId = 5
+                            .MsgFlowSrcClsId = CnstClsIDPerson
                             .MsgFlowSrcId = piNewEmpId
                             .MsgFlowSrcPostId = piPostId
                             .PrevFlowId = dsEmployeeData.Tables(0).Rows(liCount)("PREVFLOWID")
@@ -889,7 +889,7 @@ Public Class VMsgFlow
                         With lyMsgFlowTarget
                             .MsgId = dsEmployeeData.Tables(0).Rows(liCount)("MsgID")
                             .FlowId = llFlowID
-                            .TargetClsId = 5
+                            .TargetClsId = CnstClsIDPerson
                             .TargetSubClsId = 2
                             .TargetPostId = piPostId
                             .TargetId = piNewEmpId

@@ -115,7 +115,7 @@ Public Class VMsgFlowTarget
         Try
             ' Marks every row for this message and target as IDEAL (2), whatever the flow. Errors
             ' are rolled back, logged and rethrown.
-            sSQL.Append(" Update Message_Flow_Target set ResponderActive = " & 2) _
+            sSQL.Append(" Update Message_Flow_Target set ResponderActive = " & ResponderStatus.IDEAL) _
                 .Append(" where MsgId = " & plMsgId & " and TargetId = " & plTragetID)
             lbFlag = BeginTransaction()
             UpdateData(sSQL.ToString)
