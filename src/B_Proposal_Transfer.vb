@@ -141,7 +141,7 @@ Public Class B_Proposal_Transfer
             Dim lsSql As String
 
             lsSql = "Update B_Proposal_Transfer Set " & _
-                    "IsTransfer=" & 1 & "," & _
+                    "IsTransfer=1," & _
                     "Enddate=" & GetQuote(Now, False) & _
                     " Where DesignationId=" & piDesignId & " And OfficeId=" & piOfficeId & " And PostId=" & piPostId
             UpdateData(lsSql, TCDataSource, Nothing)
@@ -291,7 +291,6 @@ Public Class B_Proposal_Transfer
     ''' </summary>
     Public Function GetPendingTransferFileCount(ByVal piOfficeId As Integer, ByVal piTargetPostId As Integer, ByVal piAreaType As Integer)
         Dim lsSQL As String
-        Dim lodt As DataTable
         Try
             Try
 
@@ -304,7 +303,6 @@ Public Class B_Proposal_Transfer
                 ErrorLog(Today, "RALNETEC.BPAMS", "B_Proposal_Transfer", "GetPendingTransferFileCount", ex.Message)
             End Try
         Finally
-            lodt = Nothing
         End Try
     End Function
     ''' <summary>
