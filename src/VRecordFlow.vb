@@ -474,7 +474,7 @@ Public Class VRecordFlow
 
         objDataSet = clsDataAccessFunctions.GetData(StrSQL, "", Nothing, "DataSource", Nothing)
         If objDataSet.Tables(0).Rows.Count > 0 Then
-            iFlowID = clsDataAccessFunctions.GetData(StrSQL, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0)("FLOWID")
+            iFlowID = objDataSet.Tables(0).Rows(0)("FLOWID")
         Else
             iFlowID = 0
         End If

@@ -357,7 +357,7 @@ Public Class VRecordFlowTarget
         Dim ds As DataSet = GetData(sSql, "", Nothing, "DataSource", Nothing)
 
         If ds.Tables(0).Rows.Count > 0 Then
-            Return GetData(sSql, "", Nothing, "DataSource", Nothing).Tables(0).Rows(0)("Id")
+            Return ds.Tables(0).Rows(0)("Id")
         Else
             Return Nothing
         End If
