@@ -117,7 +117,10 @@ Public Class VRecordFlow
         ' and the attachments not yet stored (ID 0) key on it, so they are created after this.
         FlowId = AddData(sSQL.ToString, "Record_Flow", "DataSource", Nothing)
         CreateFlowTargets()
-        For Each objAttachment As VRecordFlowAttachments In Attachments
+        ' Only a list that AddRecordAttachment started can hold unsaved attachments, so a flow
+        ' with none does not read the new FlowId's attachments back.
+        If myArrListAttachments Is Nothing Then Return
+        For Each objAttachment As VRecordFlowAttachments In myArrListAttachments
             If objAttachment.ID = 0 Then
                 objAttachment.FlowID = FlowId
                 objAttachment.RecordID = RecId
